@@ -315,11 +315,11 @@ Public Class ConduitClass
         Dim record As StkDBRecordType = New StkDBRecordType
         ' The first word is a bit mask of the string fields present: 128 means name, 64 means
         ' symbol. An absent field keeps its default value.
-        If (CInt(fieldCount) & 128) > 0 Then
+        If (CInt(fieldCount) And 128) > 0 Then
             len = recObj.ByteArrayToBSTR(packedRecord, len, 32767, record.name)
         End If
 
-        If (CInt(fieldCount) & 64) > 0 Then
+        If (CInt(fieldCount) And 64) > 0 Then
             len = recObj.ByteArrayToBSTR(packedRecord, len, 32767, record.symbol)
         End If
 
@@ -327,7 +327,7 @@ Public Class ConduitClass
         Dim tmpl As Integer
         ' Each call returns the next offset, so the fields must be read in exactly this order.
         len = recObj.ByteArrayToDWORD(packedRecord, len, True, tmpl)
-        record.shares = Convert.ToUInt32(tmpshares)
+        record.shares = Convert.ToUInt32(tmpl)
 
         len = recObj.ByteArrayToDWORD(packedRecord, len, True, tmpl)
         record.price = BitConverter.ToSingle(BitConverter.GetBytes(tmpl), 0)
