@@ -211,7 +211,7 @@ Public Class ConduitClass
             ' On 407 the user is asked once. The credential is kept in the field, so later
             ' requests in this run reuse it without asking again. If the retry fails, the
             ' exception reaches UpdateStockData, which logs it and moves on to the next symbol.
-            If CInt(tresp.StatusCode) = 407 Then
+            If tresp IsNot Nothing AndAlso CInt(tresp.StatusCode) = 407 Then
                 Dim cf As CredentialForm = New CredentialForm
                 cf.ShowDialog()
                 credential = New NetworkCredential(cf.userBox.Text, cf.passBox.Text)
@@ -259,22 +259,22 @@ Public Class ConduitClass
 
                 start = start + 2
 
-                Dim op As Decimal = Convert.ToSingle(datas(1))
+                Dim op As Decimal = Convert.ToSingle(datas(1), ci)
                 ' Each price is stored as the bit pattern of a Single, written as a 32-bit word.
                 recObj.DWORDToByteArray(recArray, start, True, BitConverter.ToInt32(BitConverter.GetBytes(Convert.ToSingle(op)), 0))
 
                 start = start + 4
 
-                Dim hi As Decimal = Convert.ToSingle(datas(2))
+                Dim hi As Decimal = Convert.ToSingle(datas(2), ci)
                 recObj.DWORDToByteArray(recArray, start, True, BitConverter.ToInt32(BitConverter.GetBytes(Convert.ToSingle(hi)), 0))
                 start = start + 4
 
-                Dim lo As Decimal = Convert.ToSingle(datas(3))
+                Dim lo As Decimal = Convert.ToSingle(datas(3), ci)
                 recObj.DWORDToByteArray(recArray, start, True, BitConverter.ToInt32(BitConverter.GetBytes(Convert.ToSingle(lo)), 0))
 
                 start = start + 4
 
-                Dim cl As Decimal = Convert.ToSingle(datas(4))
+                Dim cl As Decimal = Convert.ToSingle(datas(4), ci)
                 recObj.DWORDToByteArray(recArray, start, True, BitConverter.ToInt32(BitConverter.GetBytes(Convert.ToSingle(cl)), 0))
 
                 start = start + 4
@@ -352,93 +352,96 @@ Public Class ConduitClass
             req.Proxy = proxy
         End If
         Dim reponse As WebResponse = req.GetResponse()
-        Dim read As StreamReader = New StreamReader(reponse.GetResponseStream())
-        sContent = read.ReadLine()
-        Dim recArray(46) As Byte
-        Dim myArray As Object
-        myArray = recArray
+        Try
+            Dim read As StreamReader = New StreamReader(reponse.GetResponseStream())
+            sContent = read.ReadLine()
+            Dim recArray(46) As Byte
+            Dim myArray As Object
+            myArray = recArray
 
-        Dim recObj As PDDirectLib.PDUtility = New PDDirectLib.PDUtilityClass
-        If sContent IsNot Nothing Then
-            Dim data() As String = sContent.Split(","c)
-            If sStockCode.Length > 15 Then
-                recObj.BSTRToByteArray(myArray, 0, sStockCode.Substring(0, 15))
-            Else
-                recObj.BSTRToByteArray(myArray, 0, sStockCode)
+            Dim recObj As PDDirectLib.PDUtility = New PDDirectLib.PDUtilityClass
+            If sContent IsNot Nothing Then
+                Dim data() As String = sContent.Split(","c)
+                If sStockCode.Length > 15 Then
+                    recObj.BSTRToByteArray(myArray, 0, sStockCode.Substring(0, 15))
+                Else
+                    recObj.BSTRToByteArray(myArray, 0, sStockCode)
+                End If
+
+                Dim y As Short = Convert.ToDateTime(data(2), ci).Year
+                Dim start As Integer = 16
+                recObj.WORDToByteArray(myArray, start, True, y)
+                start = start + 2
+
+
+                Dim m As Short = Convert.ToDateTime(data(2), ci).Month
+                recObj.WORDToByteArray(myArray, start, True, m)
+
+                start = start + 2
+
+                Dim d As Short = Convert.ToDateTime(data(2), ci).Day
+                recObj.WORDToByteArray(myArray, start, True, d)
+
+                start = start + 2
+
+                Dim op As Decimal = Convert.ToSingle(data(1), ci)
+                Dim hi As Decimal
+                Dim lo As Decimal
+                Dim cl As Decimal
+                ' If high, low or close fail to parse, the open price is used in their place.
+                Try
+                    hi = Convert.ToSingle(data(5), ci)
+                Catch ex As Exception
+                    hi = op
+                End Try
+                recObj.DWORDToByteArray(myArray, start, True, BitConverter.ToInt32(BitConverter.GetBytes(Convert.ToSingle(hi)), 0))
+                start = start + 4
+                Try
+                    lo = Convert.ToSingle(data(6), ci)
+                Catch ex As Exception
+                    lo = op
+                End Try
+                recObj.DWORDToByteArray(myArray, start, True, BitConverter.ToInt32(BitConverter.GetBytes(Convert.ToSingle(lo)), 0))
+
+                start = start + 4
+                Try
+                    cl = Convert.ToSingle(data(7), ci)
+                Catch ex As Exception
+                    cl = op
+                End Try
+                recObj.DWORDToByteArray(myArray, start, True, BitConverter.ToInt32(BitConverter.GetBytes(Convert.ToSingle(cl)), 0))
+
+                start = start + 4
+
+                recObj.DWORDToByteArray(myArray, start, True, BitConverter.ToInt32(BitConverter.GetBytes(Convert.ToSingle(op)), 0))
+
+                start = start + 4
+
+                Dim vol As Int32
+                Try
+                    ' If the volume can't be parsed, 0 is stored.
+                    vol = Convert.ToInt32(data(8))
+                Catch ex As Exception
+                    vol = 0
+                End Try
+                recObj.DWORDToByteArray(myArray, start, True, vol)
+
+                start = start + 4
+
+                ' Status 1 marks this as the intraday quote rather than a history row.
+                myArray(start) = 1
+
+                Dim recordId As Object = GetRecordId(recordAdapter, Convert.ToDateTime(data(2), ci), sStockCode)
+                recordAdapter.Write(recordId, 0, 0, myArray)
+                Try
+                    dbRecordList.Add(sStockCode + y.ToString + "-" + m.ToString + "-" + d.ToString, recordId)
+                Catch ex As Exception
+
+                End Try
             End If
-
-            Dim y As Short = Convert.ToDateTime(data(2), ci).Year
-            Dim start As Integer = 16
-            recObj.WORDToByteArray(myArray, start, True, y)
-            start = start + 2
-
-
-            Dim m As Short = Convert.ToDateTime(data(2), ci).Month
-            recObj.WORDToByteArray(myArray, start, True, m)
-
-            start = start + 2
-
-            Dim d As Short = Convert.ToDateTime(data(2), ci).Day
-            recObj.WORDToByteArray(myArray, start, True, d)
-
-            start = start + 2
-
-            Dim op As Decimal = Convert.ToSingle(data(1))
-            Dim hi As Decimal
-            Dim lo As Decimal
-            Dim cl As Decimal
-            ' If high, low or close fail to parse, the open price is used in their place.
-            Try
-                hi = Convert.ToSingle(data(5))
-            Catch ex As Exception
-                hi = op
-            End Try
-            recObj.DWORDToByteArray(myArray, start, True, BitConverter.ToInt32(BitConverter.GetBytes(Convert.ToSingle(hi)), 0))
-            start = start + 4
-            Try
-                lo = Convert.ToSingle(data(6))
-            Catch ex As Exception
-                lo = op
-            End Try
-            recObj.DWORDToByteArray(myArray, start, True, BitConverter.ToInt32(BitConverter.GetBytes(Convert.ToSingle(lo)), 0))
-
-            start = start + 4
-            Try
-                cl = Convert.ToSingle(data(7))
-            Catch ex As Exception
-                cl = op
-            End Try
-            recObj.DWORDToByteArray(myArray, start, True, BitConverter.ToInt32(BitConverter.GetBytes(Convert.ToSingle(cl)), 0))
-
-            start = start + 4
-
-            recObj.DWORDToByteArray(myArray, start, True, BitConverter.ToInt32(BitConverter.GetBytes(Convert.ToSingle(op)), 0))
-
-            start = start + 4
-
-            Dim vol As Int32
-            Try
-                ' If the volume can't be parsed, 0 is stored.
-                vol = Convert.ToInt32(data(8))
-            Catch ex As Exception
-                vol = 0
-            End Try
-            recObj.DWORDToByteArray(myArray, start, True, vol)
-
-            start = start + 4
-
-            ' Status 1 marks this as the intraday quote rather than a history row.
-            myArray(start) = 1
-
-            Dim recordId As Object = GetRecordId(recordAdapter, Convert.ToDateTime(data(2), ci), sStockCode)
-            recordAdapter.Write(recordId, 0, 0, myArray)
-            Try
-                dbRecordList.Add(sStockCode + y.ToString + "-" + m.ToString + "-" + d.ToString, recordId)
-            Catch ex As Exception
-
-            End Try
-        End If
-        reponse.Close()
+        Finally
+            reponse.Close()
+        End Try
     End Sub
     Private Function GetRecordId(ByVal recordAdapter As PDStandardLib.PDRecordAdapter, ByVal dDate As DateTime, ByVal sSymbol As String) As Object
         If dbRecordList.Contains(sSymbol + dDate.Year.ToString + "-" + dDate.Month.ToString + "-" + dDate.Day.ToString) Then

@@ -86,7 +86,11 @@ Public Class ConduitTests
         Handheld(True, Holding("Apple", "AAPL", 1), Holding("Intl", "IBM", 0))
         Dim lines = Days("AAPL", 100, 400, 3, 2, 0)
         Days("IBM", 200, 0)
+        ' On a PC whose locale writes decimals with a comma, the service's prices still read with a dot.
+        Dim culture = Thread.CurrentThread.CurrentCulture
+        Thread.CurrentThread.CurrentCulture = New CultureInfo("de-DE")
         Sync()
+        Thread.CurrentThread.CurrentCulture = culture
         Assert.Equal({"AAPL," + lines(1) + ",0", "AAPL," + lines(2) + ",0", "AAPL," + lines(3) + ",1"}, Stored().Values.OrderBy(Function(record) record))
     End Sub
 
