@@ -35,10 +35,10 @@ Public Class ConduitClass
         Dim recId As Object
         Dim recInfo As Object
         Dim recObj As PDDirectLib.PDUtility
-        Dim syntSource As PDDirectLib.PDSystemAdapter
+        Dim systemAdapter As PDDirectLib.PDSystemAdapter
         Dim wVar As Short
-        Dim wVar2 As Short
-        Dim tmp1 As Object
+        Dim onlineUpdates As Short
+        Dim preference As Object
         Dim syncPref As Integer
         Dim record As StkDBRecordType
         Dim errorStr As String
@@ -52,14 +52,14 @@ Public Class ConduitClass
         credential = Nothing
         Dim databaseQuery As PDDirectLib.PDDatabaseQuery = New PDDirectLib.PDDatabaseQueryClass
         Try
-            syntSource = New PDDirectLib.PDSystemAdapterClass
+            systemAdapter = New PDDirectLib.PDSystemAdapterClass
             recObj = New PDDirectLib.PDUtilityClass
-            tmp1 = syntSource.ReadAppPreference("PGBS", 0, True, syncPref)
+            preference = systemAdapter.ReadAppPreference("PGBS", 0, True, syncPref)
 
             ' Online updates run only when the word at offset 240 of this preference equals 1.
-            recObj.ByteArrayToWORD(tmp1, 240, True, wVar2)
+            recObj.ByteArrayToWORD(preference, 240, True, onlineUpdates)
 
-            wVar = Convert.ToInt16(wVar2)
+            wVar = Convert.ToInt16(onlineUpdates)
             If wVar = 1 Then
                 dbObj = databaseQuery.OpenRecordDatabase("StockAnalyserDB", "PDDirect.PDRecordAdapter", CType(208, PDDirectLib.EAccessModes))
                 dbObj.IterationIndex = 0
@@ -202,16 +202,16 @@ Public Class ConduitClass
         If Not credential Is Nothing Then
             req.Proxy.Credentials = credential
         End If
-        Dim reponse As WebResponse
+        Dim response As WebResponse
         Try
-            reponse = req.GetResponse()
+            response = req.GetResponse()
         Catch exception As WebException
             Dim e As WebException = exception
-            Dim tresp As HttpWebResponse = CType(e.Response, HttpWebResponse)
+            Dim errorResponse As HttpWebResponse = CType(e.Response, HttpWebResponse)
             ' On 407 the user is asked once. The credential is kept in the field, so later
             ' requests in this run reuse it without asking again. If the retry fails, the
             ' exception reaches UpdateStockData, which logs it and moves on to the next symbol.
-            If tresp IsNot Nothing AndAlso CInt(tresp.StatusCode) = 407 Then
+            If errorResponse IsNot Nothing AndAlso CInt(errorResponse.StatusCode) = 407 Then
                 Dim cf As CredentialForm = New CredentialForm
                 cf.ShowDialog()
                 credential = New NetworkCredential(cf.userBox.Text, cf.passBox.Text)
@@ -219,12 +219,12 @@ Public Class ConduitClass
                 req = WebRequest.Create(url)
                 req.Proxy = proxy
                 req.Proxy.Credentials = credential
-                reponse = req.GetResponse()
+                response = req.GetResponse()
             Else
                 Throw e
             End If
         End Try
-        Dim read As StreamReader = New StreamReader(reponse.GetResponseStream())
+        Dim read As StreamReader = New StreamReader(response.GetResponseStream())
         ' The first line is the CSV header and is skipped.
         sContent = read.ReadLine()
         sContent = read.ReadLine()
@@ -302,28 +302,28 @@ Public Class ConduitClass
             End Try
             sContent = read.ReadLine()
         End While
-        reponse.Close()
+        response.Close()
         logFile.WriteLine(Date.Now.ToString + " End getting data of symbol " + sStockCode)
     End Sub
 
     Private Function UnPack(ByVal packedRecord As Object) As StkDBRecordType
-        Dim fieldCount As Short
+        Dim fieldMask As Short
         Dim len As Integer = 0
         Dim recObj As PDDirectLib.PDUtility = New PDDirectLib.PDUtilityClass
-        len = recObj.ByteArrayToWORD(packedRecord, len, False, fieldCount)
+        len = recObj.ByteArrayToWORD(packedRecord, len, False, fieldMask)
 
         Dim record As StkDBRecordType = New StkDBRecordType
         ' The first word is a bit mask of the string fields present: 128 means name, 64 means
         ' symbol. An absent field keeps its default value.
-        If (CInt(fieldCount) And 128) > 0 Then
+        If (CInt(fieldMask) And 128) > 0 Then
             len = recObj.ByteArrayToBSTR(packedRecord, len, 32767, record.name)
         End If
 
-        If (CInt(fieldCount) And 64) > 0 Then
+        If (CInt(fieldMask) And 64) > 0 Then
             len = recObj.ByteArrayToBSTR(packedRecord, len, 32767, record.symbol)
         End If
 
-        Dim tmpshares As Short
+        Dim tmpDownload As Short
         Dim tmpl As Integer
         ' Each call returns the next offset, so the fields must be read in exactly this order.
         len = recObj.ByteArrayToDWORD(packedRecord, len, True, tmpl)
@@ -335,8 +335,8 @@ Public Class ConduitClass
         len = recObj.ByteArrayToDWORD(packedRecord, len, True, tmpl)
         record.market_price = BitConverter.ToSingle(BitConverter.GetBytes(tmpl), 0)
 
-        len = recObj.ByteArrayToWORD(packedRecord, len, True, tmpshares)
-        record.download = Convert.ToInt16(tmpshares)
+        len = recObj.ByteArrayToWORD(packedRecord, len, True, tmpDownload)
+        record.download = Convert.ToInt16(tmpDownload)
 
         Return record
     End Function
@@ -351,9 +351,9 @@ Public Class ConduitClass
         If Not proxy Is Nothing Then
             req.Proxy = proxy
         End If
-        Dim reponse As WebResponse = req.GetResponse()
+        Dim response As WebResponse = req.GetResponse()
         Try
-            Dim read As StreamReader = New StreamReader(reponse.GetResponseStream())
+            Dim read As StreamReader = New StreamReader(response.GetResponseStream())
             sContent = read.ReadLine()
             Dim recArray(46) As Byte
             Dim myArray As Object
@@ -440,7 +440,7 @@ Public Class ConduitClass
                 End Try
             End If
         Finally
-            reponse.Close()
+            response.Close()
         End Try
     End Sub
     Private Function GetRecordId(ByVal recordAdapter As PDStandardLib.PDRecordAdapter, ByVal dDate As DateTime, ByVal sSymbol As String) As Object
