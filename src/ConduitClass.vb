@@ -36,12 +36,10 @@ Public Class ConduitClass
         Dim recInfo As Object
         Dim recObj As PDDirectLib.PDUtility
         Dim systemAdapter As PDDirectLib.PDSystemAdapter
-        Dim wVar As Short
         Dim onlineUpdates As Short
         Dim preference As Object
         Dim syncPref As Integer
         Dim record As StkDBRecordType
-        Dim errorStr As String
         ' Opened with append set to False, so each run replaces the previous log. The path is
         ' relative to the current directory.
         logFile = New System.IO.StreamWriter("StockAnalyserConduitLog.txt", False)
@@ -59,8 +57,7 @@ Public Class ConduitClass
             ' Online updates run only when the word at offset 240 of this preference equals 1.
             recObj.ByteArrayToWORD(preference, 240, True, onlineUpdates)
 
-            wVar = Convert.ToInt16(onlineUpdates)
-            If wVar = 1 Then
+            If onlineUpdates = 1 Then
                 dbObj = databaseQuery.OpenRecordDatabase("StockAnalyserDB", "PDDirect.PDRecordAdapter", CType(208, PDDirectLib.EAccessModes))
                 dbObj.IterationIndex = 0
                 recInfo = dbObj.ReadNext(currentIdentifier, recId, currentDatabaseInstance, attr)
@@ -77,7 +74,6 @@ Public Class ConduitClass
                 logFile.WriteLine(Date.Now.ToString + " Intenet synchronization option is turned off in the user preference.")
             End If
         Catch ex As Exception
-            errorStr = ex.ToString
             logFile.WriteLine(Date.Now.ToString + " Expection:" + ex.ToString)
         End Try
         logFile.WriteLine(Date.Now.ToString + " Stock Analyser Conduit Ended")
@@ -86,7 +82,6 @@ Public Class ConduitClass
 
     Private Sub UpdateStockData(ByVal record As StkDBRecordType)
         Dim databaseQuery As PDDirectLib.PDDatabaseQuery
-        Dim errorStr As String
         Try
             databaseQuery = New PDDirectLib.PDDatabaseQueryClass
             ' The history database is opened or created once, then kept for the rest of the run.
@@ -112,7 +107,6 @@ Public Class ConduitClass
             ' Today's quote is fetched every time, even when the history request covered today.
             GetTodayDataByCode(pdDB1RecAdapter, record.symbol)
         Catch ex As Exception
-            errorStr = ex.ToString
             logFile.WriteLine(Date.Now.ToString + " Expection:" + ex.ToString)
         End Try
     End Sub
@@ -315,11 +309,11 @@ Public Class ConduitClass
         Dim record As StkDBRecordType = New StkDBRecordType
         ' The first word is a bit mask of the string fields present: 128 means name, 64 means
         ' symbol. An absent field keeps its default value.
-        If (CInt(fieldMask) And 128) > 0 Then
+        If (fieldMask And 128) > 0 Then
             len = recObj.ByteArrayToBSTR(packedRecord, len, 32767, record.name)
         End If
 
-        If (CInt(fieldMask) And 64) > 0 Then
+        If (fieldMask And 64) > 0 Then
             len = recObj.ByteArrayToBSTR(packedRecord, len, 32767, record.symbol)
         End If
 
@@ -336,7 +330,7 @@ Public Class ConduitClass
         record.market_price = BitConverter.ToSingle(BitConverter.GetBytes(tmpl), 0)
 
         len = recObj.ByteArrayToWORD(packedRecord, len, True, tmpDownload)
-        record.download = Convert.ToInt16(tmpDownload)
+        record.download = tmpDownload
 
         Return record
     End Function
