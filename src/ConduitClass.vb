@@ -205,7 +205,7 @@ Public Class ConduitClass
             ' On 407 the user is asked once. The credential is kept in the field, so later
             ' requests in this run reuse it without asking again. If the retry fails, the
             ' exception reaches UpdateStockData, which logs it and moves on to the next symbol.
-            If errorResponse IsNot Nothing AndAlso CInt(errorResponse.StatusCode) = 407 Then
+            If errorResponse IsNot Nothing AndAlso errorResponse.StatusCode = HttpStatusCode.ProxyAuthenticationRequired Then
                 Dim cf As CredentialForm = New CredentialForm
                 cf.ShowDialog()
                 credential = New NetworkCredential(cf.userBox.Text, cf.passBox.Text)
